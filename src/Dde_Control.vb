@@ -158,7 +158,7 @@ Public Class Dde_Control
         HotiDDE.Abandon()
 
         For Each Item In BondList.Keys
-            HotiDDE.DDE_StopAdvise("time" & BondList(Item), StopAnyWay) 'time 別名
+            HotiDDE.DDE_StopAdvise(Item, StopAnyWay)
         Next
         Dde_Agent.IsAdvising = False
         GeneralTools.Write2Log("/ StopHotLink")
@@ -237,7 +237,8 @@ Public Class Dde_Control
     End Function
 
     Public Function GetDataByCold(ByVal Item As String) As String
-        Dim retV As String = ColdiDDE.dde_Request(Item).ToString().Trim
+        ' The value's terminating zero byte is dropped, as GetLineDataByCold drops it.
+        Dim retV As String = ColdiDDE.dde_Request(Item).ToString().Trim.TrimEnd(ControlChars.NullChar)
         Return retV
     End Function
 

@@ -15,7 +15,6 @@ Module GeneralTools
     Public Function ClearContextFiles() As Boolean
         Try
             System.IO.File.WriteAllText(Trade_File_Name, "")
-            System.IO.File.WriteAllText(Log_File_Name, "")
 
             Return True
         Catch ex As Exception
