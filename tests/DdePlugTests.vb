@@ -3,6 +3,8 @@
 ''' libuser32.so (stubs/user32) serves the service Srv, topic tbl, from the table Srv.tbl.txt.
 ''' </summary>
 Public Class DdePlugTests
+    Implements IDisposable
+
     Private Const Table As String = "Srv.tbl.txt"
     Private Const Values As String = "time1097260=10:15:02" & vbLf & "price1097260=101.25" & vbLf & "yield1097260=3.12" & vbLf &
         "time1134212=10:15:07" & vbLf & "price1134212=99.80" & vbLf & "yield1134212=4.05" & vbLf &
@@ -15,18 +17,24 @@ Public Class DdePlugTests
         Dde_Agent.CallStopDde = False
     End Sub
 
+    ''' <summary> Even after a failed test, no conversation is left for the next one. </summary>
+    Private iDDE As Dde_Control
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If iDDE IsNot Nothing Then iDDE.DisConnect(True)
+    End Sub
+
     ''' <summary> Connects and sets the lists as StartUp does. </summary>
-    Private Function Connected(ByVal TableText As String) As Dde_Control
+    Private Sub Connected(ByVal TableText As String)
         File.WriteAllText(Table, TableText)
-        Dim iDDE As New Dde_Control("Srv", "tbl")
+        iDDE = New Dde_Control("Srv", "tbl")
         Assert.True(iDDE.Connect())
         iDDE.SetBonds("time1097260,time1134212,", 1)
         iDDE.SetBonds("conv1,", 2)
         iDDE.SetBonds("USD,", 3)
         iDDE.SetBonds("etf1,", 5)
         iDDE.SetFields("time,price,yield,")
-        Return iDDE
-    End Function
+    End Sub
 
     Private Function Output() As String()
         Return File.ReadAllLines("DdeOutPut.Txt")
@@ -66,19 +74,18 @@ Public Class DdePlugTests
 
     <Fact>
     Public Sub SnapShotWritesALineAnItemThenFinish()
-        Dim iDDE = Connected(Values)
+        Connected(Values)
         Dim Count As Integer = 0
         AddHandler iDDE.Advise, Sub(Item, Value) Count += 1
         Assert.True(iDDE.GetSnapShot())
         Assert.Equal({"1 1097260 ,10:15:02,101.25,3.12", "1 1134212 ,10:15:07,99.80,4.05", "2 conv1||1.5",
                       "3 USD||3.652", "5 etf1||1234", "Msg : Finish SnapShot"}, Output())
         Assert.Equal(5, Count)
-        iDDE.DisConnect(True)
     End Sub
 
     <Fact>
     Public Sub HotLinkAppendsTheLineOfEachChangedItem()
-        Dim iDDE = Connected(Values)
+        Connected(Values)
         iDDE.GetSnapShot()
         Assert.True(iDDE.StartHotLink())
         Dim Written As Integer = 0
@@ -89,26 +96,24 @@ Public Class DdePlugTests
         Assert.Equal(8, Lines.Length)
         Assert.Contains("1 1134212 ,10:16:00,99.80,4.05", Lines)
         Assert.Contains("3 USD||3.660", Lines)
-        iDDE.DisConnect(False)
     End Sub
 
     <Fact>
     Public Sub ConnectFailsWhileTheServerIsNotRunning()
-        Dim iDDE As New Dde_Control("Srv", "tbl")
+        iDDE = New Dde_Control("Srv", "tbl")
         Assert.False(iDDE.Connect())
-        iDDE.DisConnect(True)
     End Sub
 
     <Fact>
     Public Sub StartHotLinkFailsWhenMoreThanATenthIsRefused()
-        Dim iDDE = Connected(Values.Replace("conv1=", "x="))
+        Connected(Values.Replace("conv1=", "x="))
         Assert.False(iDDE.StartHotLink())
         Assert.True(iDDE.DisConnect(False))
     End Sub
 
     <Fact>
     Public Sub DisConnectEndsBothConversations()
-        Dim iDDE = Connected(Values)
+        Connected(Values)
         Assert.True(iDDE.StartHotLink())
         Assert.True(iDDE.DisConnect(False))
         Assert.Equal(2, File.ReadAllLines("DDeLog.Txt").Count(Function(Line) Line.EndsWith("= End Uninit")))
@@ -119,7 +124,7 @@ Public Class DdePlugTests
 
     <Fact>
     Public Sub DisConnectDuringAnAdviseIsLeftToTheAdvise()
-        Dim iDDE = Connected(Values)
+        Connected(Values)
         Assert.True(iDDE.StartHotLink())
         Dim Asked As Boolean = True
         AddHandler iDDE.Advise, Sub(Item, Value) Asked = iDDE.DisConnect(False)
@@ -132,15 +137,14 @@ Public Class DdePlugTests
 
     <Fact>
     Public Sub LineDataSkipsAMissingValueAndDropsABondWithoutTime()
-        Dim iDDE = Connected(Values.Replace("price1097260=", "x=").Replace("time1134212=", "x="))
+        Connected(Values.Replace("price1097260=", "x=").Replace("time1134212=", "x="))
         Assert.Equal("1097260 ,10:15:02,3.12", iDDE.GetLineDataByCold("1097260"))
         Assert.Equal("", iDDE.GetLineDataByCold("1134212"))
-        iDDE.DisConnect(True)
     End Sub
 
     <Fact>
     Public Sub ElevenFailedRequestsInARowGiveConnBugWhichEndsTheSnapShot()
-        Dim iDDE = Connected(Values)
+        Connected(Values)
         For i = 1 To 10
             Assert.Equal("", iDDE.GetDataByCold("none"))
         Next
@@ -149,6 +153,5 @@ Public Class DdePlugTests
         iDDE.SetBonds("time1,time2,time3,time4,time5,time6,time7,time8,time9,time10,time11,", 1)
         Assert.False(iDDE.GetSnapShot())
         Assert.Equal({"5 etf1||1234", "Conn_Bug!"}, Output().Skip(4))
-        iDDE.DisConnect(True)
     End Sub
 End Class
