@@ -315,6 +315,7 @@ Friend Class Dde_Agent
             ' Only initializes when no instance id exists yet, so repeated calls are no-ops that
             ' return True. DdeInitialize writes the new id into g_lInstID by reference.
             If (g_lInstID = 0) Then
+                DCB = AddressOf DDECallback
                 ' Client-only instance that also reports posted and sent DDE messages; any
                 ' non-zero return is a failure.
                 If (DdeInitialize(g_lInstID, DCB, MF_POSTMSGS Or MF_SENDMSGS Or APPCMD_CLIENTONLY, 0) <> DMLERR_NO_ERROR) Then
@@ -343,10 +344,10 @@ Friend Class Dde_Agent
             Dim UninitSuccess As Boolean = True
             If g_lInstID <> Nothing Then
                 UninitSuccess = DdeUninitialize(g_lInstID)
-                ' The delegate reference is dropped only after DdeUninitialize has been called, so
-                ' DDEML no longer needs the callback.
-                DCB = Nothing
                 If UninitSuccess Then
+                    ' The delegate reference is dropped only once DdeUninitialize has succeeded, so
+                    ' DDEML no longer needs the callback; DDE_Init sets it again.
+                    DCB = Nothing
                     LastMsg = "DDE_Uninit() uninitialize success." & vbNewLine
                     g_lInstID = Nothing
                     DDE_ConnectionFreeStringHandles()
@@ -381,6 +382,7 @@ Friend Class Dde_Agent
             ' Both names must be non-empty. Otherwise the exception is caught below and the
             ' function returns False without calling DdeConnect.
             If (Service <> "" AndAlso Topic <> "") Then
+                DDE_ConnectionFreeStringHandles()
                 DDE_ConnectionCreateStringHandles(Service, Topic)
             Else
                 Throw New InvalidCastException("Servise Or Topic isNot set")
@@ -608,6 +610,7 @@ Friend Class Dde_Agent
                     If (Not StopAnyWay) Then
                         GeneralTools.Write2Log("DDE_StopAdvise Bug : " & ReturnLastError, True, True)
                         LastMsg = "DDE_StopAdvise() advise stop failure." & vbNewLine
+                        DdeFreeStringHandle(g_lInstID, Holder_Item)
                         ' This throws to the catch below, which logs it and returns False, so the
                         ' caller sees False either way.
                         Throw New Exception(ReturnLastError())        '"Exceeded DDE time limit for Response
@@ -702,13 +705,12 @@ Friend Class Dde_Agent
     End Function
 
     ''' <summary>
-    ''' Item names longer than the 255-character buffer come back truncated. The handle passed in is
-    ''' freed here and must not be used afterwards.
+    ''' Item names longer than the 255-character buffer come back truncated. The handle passed in
+    ''' belongs to DDEML, which frees it after the callback, so it is only read here.
     ''' </summary>
     Public Function GetItem(ByVal ItemPtr As IntPtr) As String
         Dim Item As New System.Text.StringBuilder(255)
         Dim ReValue As Integer = DdeQueryString(g_lInstID, ItemPtr, Item, Item.Capacity, CP_WINANSI)
-        DdeFreeStringHandle(g_lInstID, ItemPtr)
         GetItem = Item.ToString
         Item = Nothing
     End Function
@@ -717,7 +719,8 @@ Friend Class Dde_Agent
     Public Shared IsAdvising As Boolean = False
 
     ''' <summary>
-    ''' Only XTYP_ADVDATA is acted on; every other type falls through and returns 0.
+    ''' Only XTYP_ADVDATA is acted on, and acknowledged with DDE_FACK once handled; every other
+    ''' type falls through and returns 0.
     ''' </summary>
     Public Shadows Function DDECallback(ByVal uType As Int32, ByVal uFmt As Int32, ByVal hConv As IntPtr, ByVal hsz1 As IntPtr, ByVal hsz2 As IntPtr, ByVal hData As IntPtr, ByVal dwData1 As IntPtr, ByVal dwData2 As IntPtr) As IntPtr
         Try
@@ -735,6 +738,7 @@ Friend Class Dde_Agent
 
                             ' For XTYP_ADVDATA, hsz2 carries the item name handle.
                             AddDataAdvise(hsz2)
+                            Return CType(DDE_FACK, IntPtr)
                         End If
                     Catch ex As Exception
                         GeneralTools.Write2Log("DDECallback XTYP_ADVDATA Err : " & ex.Message & " | Place : " & ex.StackTrace, True, True)
@@ -750,7 +754,7 @@ Friend Class Dde_Agent
         Catch ex As Exception
             GeneralTools.Write2Log("iDde DDECallback Err : " & ex.Message, True, True)
             ' Exit Function returns Nothing, which for IntPtr is IntPtr.Zero, the same value as
-            ' the normal return.
+            ' the return for a type not acted on.
             Exit Function
         End Try
         Return CType(0, IntPtr)

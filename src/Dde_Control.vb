@@ -75,14 +75,16 @@ Public Class Dde_Control
                 Dim Bond = Item.Replace("time", "")
                 Value = GetLineDataByCold(Bond)
             Else
-                Value = Item & "||" & GetDataByCold(Item)
+                Value = GetDataByCold(Item)
+                If Value <> "" AndAlso Value <> "Conn_Bug!" Then Value = Item & "||" & Value
             End If
 
             If Value <> "" Then
                 ' Conn_Bug! ends the snapshot after the marker itself is written to the output
-                ' file.
+                ' file, and advise handling goes on.
                 If Value = "Conn_Bug!" Then
                     GeneralTools.WriteAdvice(Value)
+                    HotiDDE.DDE_Resume()
                     Return False
                 End If
 
@@ -135,6 +137,8 @@ Public Class Dde_Control
             ' This allows failures up to a tenth of the list. With 50 bonds, CInt(5) gives 5, so
             ' the loop stops before the bond after the sixth failure.
             If ErrCount > CInt(BondList.Count / 10) Then
+                HotiDDE.DDE_Resume()
+                Dde_Agent.IsAdvising = False
                 Return False
             End If
 

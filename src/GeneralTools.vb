@@ -32,7 +32,9 @@ Module GeneralTools
             ' While Reading.txt exists, lines are queued in memory and True is returned. They are
             ' written by the next call that finds the file absent.
             If File.Exists(Reading_File_Name) Then
-                Lines2Write.Add(Str)
+                SyncLock (objLocker)
+                    Lines2Write.Add(Str)
+                End SyncLock
                 Return True
             End If
 
@@ -44,8 +46,8 @@ Module GeneralTools
                 Dim Line2Write As String = ""
                 SyncLock (objLocker)
 
-                    ' A missing output file also counts as locked, because FileNotFoundException
-                    ' is an IOException. When locked, the queue is kept but this line is not.
+                    ' A missing output file is not locked, and the append creates it. When
+                    ' locked, this line is queued after the others.
                     If Not IsFileLocked(New FileInfo(Trade_File_Name)) Then
 
                         ' Queued lines are written before the current one so the file keeps
@@ -58,14 +60,16 @@ Module GeneralTools
                         Line2Write &= Str + ControlChars.NewLine
 
                         File.AppendAllText(Trade_File_Name, Line2Write, System.Text.Encoding.UTF8)
+                    Else
+                        Lines2Write.Add(Str)
                     End If
 
                 End SyncLock
             Catch ex As Exception
                 GeneralTools.Write2Log("WriteAdvice v1.0 Err : " & ex.Message, True, True)
+            Finally
+                File.Delete(Writing_File_Name)
             End Try
-
-            File.Delete(Writing_File_Name)
 
             Return True
 
@@ -103,9 +107,11 @@ Module GeneralTools
         Try
             Dim stream As FileStream = Nothing
             Try
-                ' Only an IOException means locked. Other errors are logged and treated as
-                ' unlocked.
+                ' Only an IOException other than a missing file means locked. Other errors are
+                ' logged and treated as unlocked.
                 stream = File.Open(FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Catch ex As FileNotFoundException
+                Return False
             Catch ex As IOException
                 Return True
             Finally

@@ -31,6 +31,7 @@ Public Class StartUp
         If BondLists = "" OrElse BondFields = "" Then
             GeneralTools.WriteAdvice("Msg : התחברות נכשלה רשימות שגויות")
             Me.Close()
+            Exit Sub
         End If
         Dim Con As String
         Dim Topic As String

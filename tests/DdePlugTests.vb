@@ -61,26 +61,42 @@ Public Class DdePlugTests
     End Sub
 
     <Fact>
-    Public Sub WriteAdviceHoldsLinesWhileReadingTxtExists()
-        File.WriteAllText("DdeOutPut.Txt", "")
+    Public Sub WriteAdviceHoldsLinesWhileReadingTxtExistsOrTheFileIsLocked()
         File.WriteAllText("Reading.txt", "")
         Assert.True(GeneralTools.WriteAdvice("a"))
         Assert.True(GeneralTools.WriteAdvice("b"))
-        Assert.Empty(Output())
+        Assert.False(File.Exists("DdeOutPut.Txt"))
         File.Delete("Reading.txt")
         Assert.True(GeneralTools.WriteAdvice("c"))
         Assert.Equal({"a", "b", "c"}, Output())
+        Using Reader As New FileStream("DdeOutPut.Txt", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            Assert.True(GeneralTools.WriteAdvice("d"))
+        End Using
+        Assert.True(GeneralTools.WriteAdvice("e"))
+        Assert.Equal({"a", "b", "c", "d", "e"}, Output())
     End Sub
 
     <Fact>
-    Public Sub SnapShotWritesALineAnItemThenFinish()
-        Connected(Values)
+    Public Sub StartWithoutTheListsWritesWhyAndDoesNotConnect()
+        Using Form As New StartUp
+            Try
+                Form.Show()
+            Catch ex As ObjectDisposedException
+                ' Mono's, as the form is closed in its Load (README).
+            End Try
+        End Using
+        Assert.Equal({"Msg : התחברות נכשלה רשימות שגויות"}, Output())
+    End Sub
+
+    <Fact>
+    Public Sub SnapShotWritesALineAnItemWithAValueThenFinish()
+        Connected(Values.Replace("conv1=", "x="))
         Dim Count As Integer = 0
         AddHandler iDDE.Advise, Sub(Item, Value) Count += 1
         Assert.True(iDDE.GetSnapShot())
-        Assert.Equal({"1 1097260 ,10:15:02,101.25,3.12", "1 1134212 ,10:15:07,99.80,4.05", "2 conv1||1.5",
+        Assert.Equal({"1 1097260 ,10:15:02,101.25,3.12", "1 1134212 ,10:15:07,99.80,4.05",
                       "3 USD||3.652", "5 etf1||1234", "Msg : Finish SnapShot"}, Output())
-        Assert.Equal(5, Count)
+        Assert.Equal(4, Count)
     End Sub
 
     <Fact>
@@ -96,6 +112,9 @@ Public Class DdePlugTests
         Assert.Equal(8, Lines.Length)
         Assert.Contains("1 1134212 ,10:16:00,99.80,4.05", Lines)
         Assert.Contains("3 USD||3.660", Lines)
+        File.WriteAllText(Table, Values.Replace("10:15:07", "10:16:00").Replace("3.652", "3.670"))
+        WaitFor(Function() Written = 3)
+        Assert.Equal("3 USD||3.670", Output().Last())
     End Sub
 
     <Fact>
@@ -108,6 +127,10 @@ Public Class DdePlugTests
     Public Sub StartHotLinkFailsWhenMoreThanATenthIsRefused()
         Connected(Values.Replace("conv1=", "x="))
         Assert.False(iDDE.StartHotLink())
+        ' The links that did start go on.
+        File.WriteAllText(Table, Values.Replace("conv1=", "x=").Replace("10:15:02", "10:16:00"))
+        WaitFor(Function() Output().Length = 1)
+        Assert.Equal({"1 1097260 ,10:16:00,101.25,3.12"}, Output())
         Assert.True(iDDE.DisConnect(False))
     End Sub
 
@@ -120,6 +143,8 @@ Public Class DdePlugTests
         File.WriteAllText(Table, Values.Replace("3.652", "3.660"))
         Threading.Thread.Sleep(1000)
         Assert.Empty(Output())
+        ' The same control connects again.
+        Assert.True(iDDE.Connect())
     End Sub
 
     <Fact>
@@ -145,6 +170,7 @@ Public Class DdePlugTests
     <Fact>
     Public Sub ElevenFailedRequestsInARowGiveConnBugWhichEndsTheSnapShot()
         Connected(Values)
+        Assert.True(iDDE.StartHotLink())
         For i = 1 To 10
             Assert.Equal("", iDDE.GetDataByCold("none"))
         Next
@@ -153,5 +179,16 @@ Public Class DdePlugTests
         iDDE.SetBonds("time1,time2,time3,time4,time5,time6,time7,time8,time9,time10,time11,", 1)
         Assert.False(iDDE.GetSnapShot())
         Assert.Equal({"5 etf1||1234", "Conn_Bug!"}, Output().Skip(4))
+        ' The hot link, started before, goes on.
+        File.WriteAllText(Table, Values.Replace("3.652", "3.660"))
+        WaitFor(Function() Output().Length = 7)
+        Assert.Equal("3 USD||3.660", Output().Last())
+        ' Conn_Bug! from an item of another type also ends it.
+        iDDE.DisConnect(True)
+        iDDE = New Dde_Control("Srv", "tbl")
+        Assert.True(iDDE.Connect())
+        iDDE.SetBonds("c1,c2,c3,c4,c5,c6,c7,c8,c9,c10,c11,", 2)
+        Assert.False(iDDE.GetSnapShot())
+        Assert.Equal({"Conn_Bug!"}, Output())
     End Sub
 End Class

@@ -6,7 +6,8 @@
  *    "item=value" line an item. A request answers the item's current value from the table as
  *    CF_TEXT with its terminating zero byte; an advise loop is fed by this library's own thread,
  *    which rereads the table a few times a second and calls the client's callback with
- *    XTYP_ADVDATA for each advised item whose value changed, while callbacks are enabled.
+ *    XTYP_ADVDATA for each advised item whose value changed, while callbacks are enabled. As in
+ *    DDEML, the item string handle given to the callback is the library's: it may be read, not freed.
  * No lock is held while a callback runs, so it may call back into this library. */
 #include <pthread.h>
 #include <stdio.h>
@@ -41,7 +42,7 @@ static struct str { char *s; int refs; } *strs;
 static int nstrs;
 
 /* An hConv is the slot's index + 1; inst is 0 while the slot is free. */
-struct advise { char *item, *last; };
+struct advise { char *item, *last; void *hsz; };
 static struct conv {
     int inst, enabled, nitems;
     char table[1024];
@@ -84,6 +85,13 @@ static void *str_handle(const char *s)
     return (void *)(size_t)(free_slot + 1);
 }
 
+static int str_release(void *h)
+{
+    int ok = str_of(h) != NULL;
+    if (ok && --strs[(size_t)h - 1].refs == 0) free(strs[(size_t)h - 1].s);
+    return ok;
+}
+
 static void *data_new(const char *value)
 {
     int n = strlen(value) + 1;
@@ -117,17 +125,58 @@ static void conv_free(struct conv *c)
     for (i = 0; i < c->nitems; i++) {
         free(c->items[i].item);
         free(c->items[i].last);
+        str_release(c->items[i].hsz);
     }
     free(c->items);
     c->items = NULL;
     c->nitems = c->inst = 0;
 }
 
-/* Feeds the advise loops; ends by itself once no instance is left. */
-static void *poll_tables(void *unused)
+/* One round of the advise loops: each changed value goes to the client's callback. */
+static void *deliver(void *unused)
 {
     char value[1024];
-    int i, k, live;
+    int i, k;
+    for (i = 0; i < MAX_CONV; i++)
+        for (k = 0;; k++) {
+            struct conv *c = &conv[i];
+            DdeCallback cb;
+            void *hsz, *data;
+            pthread_mutex_lock(&lock);
+            if (!c->inst || k >= c->nitems) {
+                pthread_mutex_unlock(&lock);
+                break;
+            }
+            if (!c->enabled || !table_value(c->table, c->items[k].item, value, sizeof value)
+                || strcmp(value, c->items[k].last) == 0) {
+                pthread_mutex_unlock(&lock);
+                continue;
+            }
+            free(c->items[k].last);
+            c->items[k].last = strdup(value);
+            cb = inst[c->inst - 1].cb;
+            /* The advise loop holds its item handle; one more reference is held for the
+             * callback, as the loop may be stopped meanwhile. */
+            hsz = c->items[k].hsz;
+            if (str_of(hsz)) strs[(size_t)hsz - 1].refs++;
+            data = data_new(value);
+            pthread_mutex_unlock(&lock);
+            cb(XTYP_ADVDATA, CF_TEXT, (void *)(size_t)(i + 1), c->topic, hsz, data, NULL, NULL);
+            free(data);
+            pthread_mutex_lock(&lock);
+            str_release(hsz);
+            pthread_mutex_unlock(&lock);
+        }
+    return NULL;
+}
+
+/* Feeds the advise loops; ends by itself once no instance is left. Each round runs on a thread
+ * of its own that then ends, so that no thread the runtime has seen outlives the round and keeps
+ * the process from exiting. */
+static void *poll_tables(void *unused)
+{
+    int i, live;
+    pthread_t t;
     for (;;) {
         usleep(200000);
         pthread_mutex_lock(&lock);
@@ -135,30 +184,7 @@ static void *poll_tables(void *unused)
         if (!live) polling = 0;
         pthread_mutex_unlock(&lock);
         if (!live) return NULL;
-        for (i = 0; i < MAX_CONV; i++)
-            for (k = 0;; k++) {
-                struct conv *c = &conv[i];
-                DdeCallback cb;
-                void *hsz, *data;
-                pthread_mutex_lock(&lock);
-                if (!c->inst || k >= c->nitems) {
-                    pthread_mutex_unlock(&lock);
-                    break;
-                }
-                if (!c->enabled || !table_value(c->table, c->items[k].item, value, sizeof value)
-                    || strcmp(value, c->items[k].last) == 0) {
-                    pthread_mutex_unlock(&lock);
-                    continue;
-                }
-                free(c->items[k].last);
-                c->items[k].last = strdup(value);
-                cb = inst[c->inst - 1].cb;
-                hsz = str_handle(c->items[k].item);
-                data = data_new(value);
-                pthread_mutex_unlock(&lock);
-                cb(XTYP_ADVDATA, CF_TEXT, (void *)(size_t)(i + 1), c->topic, hsz, data, NULL, NULL);
-                free(data);
-            }
+        if (pthread_create(&t, NULL, deliver, NULL) == 0) pthread_join(t, NULL);
     }
 }
 
@@ -166,6 +192,7 @@ int DdeInitialize(int *pidInst, DdeCallback pfnCallback, int afCmd, int ulRes)
 {
     int i;
     pthread_t t;
+    if (!pfnCallback) return DMLERR_INVALIDPARAMETER;
     pthread_mutex_lock(&lock);
     for (i = 0; i < MAX_INST && inst[i].used; i++)
         ;
@@ -224,8 +251,7 @@ int DdeFreeStringHandle(int idInst, void *hsz)
 {
     int ok;
     pthread_mutex_lock(&lock);
-    ok = str_of(hsz) != NULL;
-    if (ok && --strs[(size_t)hsz - 1].refs == 0) free(strs[(size_t)hsz - 1].s);
+    ok = str_release(hsz);
     pthread_mutex_unlock(&lock);
     return ok;
 }
@@ -326,6 +352,7 @@ void *DdeClientTransaction(void *pData, int cbData, void *hConv, void *hszItem, 
         if (i < c->nitems) {
             free(c->items[i].item);
             free(c->items[i].last);
+            str_release(c->items[i].hsz);
             c->items[i] = c->items[--c->nitems];
             result = (void *)1;
         } else {
@@ -339,6 +366,7 @@ void *DdeClientTransaction(void *pData, int cbData, void *hConv, void *hszItem, 
         if (i == c->nitems) {
             c->items = realloc(c->items, (c->nitems + 1) * sizeof *c->items);
             c->items[c->nitems].item = strdup(item);
+            c->items[c->nitems].hsz = str_handle(item);
             c->items[c->nitems++].last = strdup(value);
         }
         result = (void *)1;
