@@ -455,13 +455,11 @@ Friend Class Dde_Agent
         Dim ItemHandle As IntPtr
         Dim DataLen As Integer
         Try
-            ' Format 1 is CF_TEXT, the same value as the constant above.
-            Dim requestFlag As Integer = 1
             ' LockObj is Shared, so this serializes requests and advise start/stop across every
             ' Dde_Agent instance, not only this one.
             SyncLock LockObj
                 ItemHandle = DdeCreateStringHandle(g_lInstID, item, CP_WINANSI)
-                ReturnedDataHandle = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, ItemHandle, requestFlag, XTYP_REQUEST, GTimeOut, result)
+                ReturnedDataHandle = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, ItemHandle, CF_TEXT, XTYP_REQUEST, GTimeOut, result)
                 ' The item string handle is only needed for the transaction and is released inside
                 ' the lock right after it.
                 DdeFreeStringHandle(g_lInstID, ItemHandle)
@@ -734,7 +732,7 @@ Friend Class Dde_Agent
                         If IsConnected Then
                             ' While the shared IsAdvising flag is set, incoming advise data is
                             ' logged and dropped, not queued.
-                            If IsAdvising Then GeneralTools.Write2Log("MyRequest Skip", True, True) : Return 0
+                            If IsAdvising Then GeneralTools.Write2Log("MyRequest Skip", True, True) : Return CType(DDE_FNOTPROCESSED, IntPtr)
 
                             ' For XTYP_ADVDATA, hsz2 carries the item name handle.
                             AddDataAdvise(hsz2)
