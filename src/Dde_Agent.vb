@@ -577,7 +577,7 @@ Friend Class Dde_Agent
             End If
             ' The item handle is freed whether or not the conversation existed.
             If Holder_Item <> Nothing Then DdeFreeStringHandle(g_lInstID, Holder_Item)
-            Return CBool(Not (AdviseResult = Nothing))
+            Return AdviseResult <> IntPtr.Zero
         Catch ex As Exception
             GeneralTools.Write2Log("iDDE DDE_StartAdvise ERR : " & ex.Message & " | Item : " & Item, True, True)
             Return False
@@ -616,7 +616,7 @@ Friend Class Dde_Agent
                 End If
             End If
             If Holder_Item <> Nothing Then DdeFreeStringHandle(g_lInstID, Holder_Item)
-            Return CBool(Not (AdviseResult = Nothing))
+            Return AdviseResult <> IntPtr.Zero
         Catch ex As Exception
             GeneralTools.Write2Log("iDDE DDE_StopAdvise ERR : " & ex.Message, True, True)
             Return False
@@ -708,9 +708,8 @@ Friend Class Dde_Agent
     ''' </summary>
     Public Function GetItem(ByVal ItemPtr As IntPtr) As String
         Dim Item As New System.Text.StringBuilder(255)
-        Dim ReValue As Integer = DdeQueryString(g_lInstID, ItemPtr, Item, Item.Capacity, CP_WINANSI)
+        DdeQueryString(g_lInstID, ItemPtr, Item, Item.Capacity, CP_WINANSI)
         GetItem = Item.ToString
-        Item = Nothing
     End Function
     Public Shared StopDde As Boolean = False
     Public Shared CallStopDde As Boolean = False
@@ -720,7 +719,7 @@ Friend Class Dde_Agent
     ''' Only XTYP_ADVDATA is acted on, and acknowledged with DDE_FACK once handled; every other
     ''' type falls through and returns 0.
     ''' </summary>
-    Public Shadows Function DDECallback(ByVal uType As Int32, ByVal uFmt As Int32, ByVal hConv As IntPtr, ByVal hsz1 As IntPtr, ByVal hsz2 As IntPtr, ByVal hData As IntPtr, ByVal dwData1 As IntPtr, ByVal dwData2 As IntPtr) As IntPtr
+    Public Function DDECallback(ByVal uType As Int32, ByVal uFmt As Int32, ByVal hConv As IntPtr, ByVal hsz1 As IntPtr, ByVal hsz2 As IntPtr, ByVal hData As IntPtr, ByVal dwData1 As IntPtr, ByVal dwData2 As IntPtr) As IntPtr
         Try
             Select Case uType
                 Case XTYP_MONITOR
@@ -755,7 +754,7 @@ Friend Class Dde_Agent
             ' the return for a type not acted on.
             Exit Function
         End Try
-        Return CType(0, IntPtr)
+        Return IntPtr.Zero
     End Function
 
 End Class

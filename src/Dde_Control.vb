@@ -215,7 +215,7 @@ Public Class Dde_Control
         Dim retV As String = ""
         For Each Fld As String In FieldsList
             ' Each field is requested under the field name followed by the bond ID.
-            Dim Value As String = ColdiDDE.dde_Request(Fld & BondID).ToString().Trim
+            Dim Value As String = ColdiDDE.dde_Request(Fld & BondID).Trim
 
             If Value = "Conn_Bug!" Then
                 Return Value
@@ -242,8 +242,7 @@ Public Class Dde_Control
 
     Public Function GetDataByCold(ByVal Item As String) As String
         ' The value's terminating zero byte is dropped, as GetLineDataByCold drops it.
-        Dim retV As String = ColdiDDE.dde_Request(Item).ToString().Trim.TrimEnd(ControlChars.NullChar)
-        Return retV
+        Return ColdiDDE.dde_Request(Item).Trim.TrimEnd(ControlChars.NullChar)
     End Function
 
 End Class

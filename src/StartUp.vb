@@ -20,7 +20,7 @@ Public Class StartUp
 
     Private Sub StartUp_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         InitFiles()
-        GeneralTools.Write2Log("Ver : " & Application.ProductVersion.ToString, True, True)
+        GeneralTools.Write2Log("Ver : " & Application.ProductVersion, True, True)
         BondLists = LoadBondList("--Bonds--")
         BondConv = LoadBondList("--Convs--")
         BondFxRates = LoadBondList("--FxRates--")
