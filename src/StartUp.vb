@@ -71,8 +71,8 @@ Public Class StartUp
         End If
     End Sub
 
-    Private Delegate Function TrdDelegate() As Object
-    Private Delegate Function Trd1Delegate() As Object
+    Private Delegate Function CountAdviseDelegate() As Object
+    Private Delegate Function CountAdviseWriteDelegate() As Object
 
     Public Function InitFiles() As Boolean
         File.Delete("DDeLog.Txt")
@@ -135,13 +135,13 @@ Public Class StartUp
     End Sub
 
     Private Sub iDDE_Advise(ByVal Item As String, ByVal Value As String) Handles iDDE.Advise
-        Trd()
+        CountAdvise()
     End Sub
 
-    Function Trd() As Boolean
+    Function CountAdvise() As Boolean
         ' Advise can be raised off the UI thread, so the call is re-run on it through Invoke.
         If lb_Count.InvokeRequired = True Then
-            Dim MyDelegate As New TrdDelegate(AddressOf Trd)
+            Dim MyDelegate As New CountAdviseDelegate(AddressOf CountAdvise)
             lb_Count.Invoke(MyDelegate, New Object() {})
             Return False
         End If
@@ -153,12 +153,12 @@ Public Class StartUp
     End Function
 
     Private Sub iDDE_AdviseWrite() Handles iDDE.AdviseWrite
-        Trd1()
+        CountAdviseWrite()
     End Sub
 
-    Function Trd1() As Boolean
+    Function CountAdviseWrite() As Boolean
         If lb_Count1.InvokeRequired = True Then
-            Dim MyDelegate As New TrdDelegate(AddressOf Trd1)
+            Dim MyDelegate As New CountAdviseWriteDelegate(AddressOf CountAdviseWrite)
             lb_Count1.Invoke(MyDelegate, New Object() {})
             Return False
         End If
